@@ -9,7 +9,7 @@ Public NotInheritable Class ComConfig
 
     Private Sub Btn_StartStopCOM_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Btn_StartStopCOM.Click
 
-        If CommunicationConfig.PeripheralState = DRIVE_SERVICE_COMMUNICATION_STATE.COMMUNICATION_ESTABLISHED Then
+        If CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Connected Then
             Try       'le port série est en communication => on la stoppe
 
                 If Opt_Serial.Checked Then
@@ -21,16 +21,16 @@ Public NotInheritable Class ComConfig
                 End If
                 DeverrouillerInterface()
 
-                CommunicationConfig.PeripheralState = DRIVE_SERVICE_COMMUNICATION_STATE.INIT_OK
+                CommunicationConfig.PeripheralState = IDriveService.PeripheralState.NotConnected
                 CommunicationConfig.PeripheralInfos = ""
 
             Catch ex As Exception
                 DeverrouillerInterface()
                 CommunicationConfig.PeripheralInfos = ""
-                ' When the disconnect fails, the state drops to INIT_UNKNOWN and the type to not
-                ' configured, instead of INIT_OK.
-                CommunicationConfig.PeripheralState = DRIVE_SERVICE_COMMUNICATION_STATE.INIT_UNKNOWN
-                CommunicationConfig.PeripheralType = DRIVE_SERVICE_COMM_TYPE.PERIPHERAL_NOT_CONFIGURED
+                ' When the disconnect fails, the state drops to Unknown and the type to not
+                ' configured, instead of NotConnected.
+                CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
+                CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
             End Try
         Else        'le port série n'est pas en communication => on démarre la liaison
 
@@ -65,19 +65,19 @@ Public NotInheritable Class ComConfig
 
                 Else
                     ' No option checked means there is nothing to start.
-                    CommunicationConfig.PeripheralType = DRIVE_SERVICE_COMM_TYPE.PERIPHERAL_NOT_CONFIGURED
+                    CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
                 End If
 
                 ' The connect routines set the state; the dialog closes only when the link is up.
-                If CommunicationConfig.PeripheralState = DRIVE_SERVICE_COMMUNICATION_STATE.COMMUNICATION_ESTABLISHED Then
+                If CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Connected Then
                     Btn_Close_Click(Nothing, New System.EventArgs)
                 End If
 
             Catch ex As Exception
                 DeverrouillerInterface()
                 CommunicationConfig.PeripheralInfos = ""
-                CommunicationConfig.PeripheralState = DRIVE_SERVICE_COMMUNICATION_STATE.INIT_UNKNOWN
-                CommunicationConfig.PeripheralType = DRIVE_SERVICE_COMM_TYPE.PERIPHERAL_NOT_CONFIGURED
+                CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
+                CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
             End Try
 
         End If

@@ -160,34 +160,34 @@ Module ComPortManagement
                     ComPort.BaudRate = COMspd
                     ComPort.Open()
 
-                    CommunicationConfig.PeripheralType = PeripheralType.PC_Soft
-                    CommunicationConfig.PeripheralState = PeripheralState.Connected
+                    CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.RS232
+                    CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Connected
                     CommunicationConfig.PeripheralInfos = "COM" & COMnb & ", " &
                                                           COMspd.ToString & " baud"
                     ConnectRS232 = True
                 Else
                     MsgBox("Please connect at least one device!", MsgBoxStyle.Exclamation)
                     If ComPort.IsOpen = True Then ComPort.Close()
-                    CommunicationConfig.PeripheralType = PeripheralType.None
+                    CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
                     CommunicationConfig.PeripheralInfos = ""
-                    CommunicationConfig.PeripheralState = PeripheralState.None
+                    CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
                     ConnectRS232 = False
                     FenetreComConfig.DeverrouillerFenetre()
                 End If
                 FenetreComConfig.DeverrouillerFenetre()
             Catch ex As Exception
                 If ComPort.IsOpen = True Then ComPort.Close()
-                CommunicationConfig.PeripheralType = PeripheralType.None
+                CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
                 CommunicationConfig.PeripheralInfos = ""
-                CommunicationConfig.PeripheralState = PeripheralState.None
+                CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
                 ConnectRS232 = False
                 FenetreComConfig.DeverrouillerFenetre()
             End Try
         Else
             If ComPort.IsOpen = True Then ComPort.Close()
-            CommunicationConfig.PeripheralType = PeripheralType.None
+            CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
             CommunicationConfig.PeripheralInfos = ""
-            CommunicationConfig.PeripheralState = PeripheralState.None
+            CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
             ConnectRS232 = False
             FenetreComConfig.DeverrouillerFenetre()
         End If

@@ -80,20 +80,20 @@ Module EthercatManagement
             End Try
 
             If retInt >= 1 Then
-                CommunicationConfig.PeripheralType = enmPeripheralType.PeripheralEthercat
-                CommunicationConfig.PeripheralState = enmPeripheralState.PeripheralOpen
+                CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.Ethercat
+                CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Connected
                 CommunicationConfig.PeripheralInfos = FenetreComConfig.CboSelectEthercatInterface.Text
                 Return True
             Else
-                CommunicationConfig.PeripheralType = enmPeripheralType.PeripheralUnknown
+                CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
                 CommunicationConfig.PeripheralInfos = ""
-                CommunicationConfig.PeripheralState = enmPeripheralState.PeripheralUnknown
+                CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
                 Return (False)
             End If
         Else
-            CommunicationConfig.PeripheralType = enmPeripheralType.PeripheralUnknown
+            CommunicationConfig.PeripheralType = IDriveService.PeripheralTypes.NotConfigured
             CommunicationConfig.PeripheralInfos = ""
-            CommunicationConfig.PeripheralState = enmPeripheralState.PeripheralUnknown
+            CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
             Return (False)
         End If
 

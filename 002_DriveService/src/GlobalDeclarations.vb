@@ -11,7 +11,7 @@ Module GlobalDeclarations
     Public FenetreComConfig As New ComConfig
     Public Structure CommConfigType
         ''' <summary>
-        ''' Holds enmPeripheralType and enmPeripheralState values.
+        ''' Holds IDriveService.PeripheralTypes and IDriveService.PeripheralState values.
         ''' </summary>
         Dim PeripheralType As SByte
         Dim PeripheralInfos As String

@@ -7,7 +7,7 @@ Module LogFileManagement
     Public Sub MessageToLogFile(ByVal Message As String)
         Dim MessageAEcrire As String
         MessageAEcrire = EthercatManagement.GetEventDateTime_Str
-        My.Computer.FileSystem.WriteAllText(AllUsersDataPath & "\DriveStudio\DriveServer\Info.log", MessageAEcrire & " " & Message & Chr$(13) & Chr$(10), True)
+        My.Computer.FileSystem.WriteAllText(AllUsersDataPath & "\DriveStudio\DriveServer\Info.log", MessageAEcrire & " " & Message & Chr(13) & Chr(10), True)
     End Sub
 
 End Module
