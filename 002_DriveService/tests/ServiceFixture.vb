@@ -1,0 +1,95 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the program's start as Sub Main does: the WCF host opened on a Windows Forms thread whose
+''' message loop then runs. UiContext posts work to that thread.
+''' </summary>
+Public Class ServiceFixture
+    Implements IDisposable
+
+    Public Shared UiContext As SynchronizationContext
+
+    Public Sub New()
+        Dim Ready As New ManualResetEvent(False)
+        Dim UiThread As New Thread(Sub()
+                                       OpenServiceHost()
+                                       UiContext = SynchronizationContext.Current
+                                       ' the dialog belongs to this thread, as in the program
+                                       Dim Handle As IntPtr = FenetreComConfig.Handle
+                                       Ready.Set()
+                                       Application.Run()
+                                   End Sub)
+        UiThread.SetApartmentState(ApartmentState.STA)
+        UiThread.IsBackground = True
+        UiThread.Start()
+        Ready.WaitOne()
+    End Sub
+
+    Public Shared Function OnUi(Of T)(ByVal Work As Func(Of T)) As T
+        Dim Result As T
+        UiContext.Send(Sub(State) Result = Work(), Nothing)
+        Return Result
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ServiceHost.Abort()
+    End Sub
+End Class
+
+<CollectionDefinition("Service")>
+Public Class ServiceCollection
+    Implements ICollectionFixture(Of ServiceFixture)
+End Class
+
+''' <summary>
+''' A WCF client of the running service, recording its callbacks.
+''' </summary>
+Public Class Client
+    Implements IDriveCallbackService, IDisposable
+
+    Public ReadOnly Notifications As New List(Of String)
+    Public ReadOnly Progress As New List(Of Integer())
+    Public ReadOnly Factory As DuplexChannelFactory(Of IDriveService)
+    Public ReadOnly Service As IDriveService
+    Public Number As Short
+
+    Public Sub New(Optional ByVal WithNotification As Boolean = False, Optional ByVal Register As Boolean = True)
+        Factory = New DuplexChannelFactory(Of IDriveService)(New InstanceContext(Me), New NetTcpBinding(SecurityMode.None),
+                                                           ServiceHost.Description.Endpoints(0).Address)
+        Service = Factory.CreateChannel()
+        If Register Then Number = Service.Fct_AddClientReference(WithNotification)
+    End Sub
+
+    Public Sub Sub_ServerNotification(ByVal NotificationType As Short, ByVal Param1 As String, ByVal Param2 As String) Implements IDriveCallbackService.Sub_ServerNotification
+        SyncLock Notifications
+            Notifications.Add(NotificationType & " " & Param1 & " " & Param2)
+        End SyncLock
+    End Sub
+
+    Public Sub Sub_ServerCommandProgress(ByVal TotalBytes As Integer, ByVal BytesRemaining As Integer) Implements IDriveCallbackService.Sub_ServerCommandProgress
+        SyncLock Progress
+            Progress.Add({TotalBytes, BytesRemaining})
+        End SyncLock
+    End Sub
+
+    ''' <summary>Waits for one-way callbacks to arrive.</summary>
+    Public Shared Sub WaitFor(ByVal Condition As Func(Of Boolean))
+        Dim Limit As DateTime = DateTime.Now.AddSeconds(3)
+        While Not Condition() And DateTime.Now < Limit
+            Thread.Sleep(20)
+        End While
+    End Sub
+
+    Public Function Read(ByVal NodeID As Short, ByVal Index As String, ByVal SubIndex As String, ByRef Data() As Byte) As Integer
+        Return Service.Fct_ReadPort(Number, NodeID, Index, SubIndex, Data, 1)
+    End Function
+
+    Public Function Write(ByVal NodeID As Short, ByVal Index As String, ByVal SubIndex As String, ByVal Data() As Byte) As Integer
+        Return Service.Fct_WritePort(Number, NodeID, Index, SubIndex, Data, 1)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Number > 0 Then Service.Fct_RemoveClientReference(Number)
+        Factory.Abort()
+    End Sub
+End Class
