@@ -15,10 +15,13 @@ namespace EthercatCom.Tests
     {
         private const string ShellFolders = @"Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders";
         private readonly object mSavedAppData;
+        private readonly bool mHadShellFolders;
         private readonly EthercatMaster mMaster = new EthercatMaster();
 
         public EthercatMasterTests()
         {
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(ShellFolders))
+                mHadShellFolders = key != null;
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ShellFolders))
             {
                 mSavedAppData = key.GetValue("Common AppData");
@@ -29,6 +32,11 @@ namespace EthercatCom.Tests
         public void Dispose()
         {
             mMaster.CloseInterface();
+            if (!mHadShellFolders)
+            {
+                Registry.LocalMachine.DeleteSubKeyTree(ShellFolders, false);
+                return;
+            }
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ShellFolders))
             {
                 if (mSavedAppData == null)

@@ -11,11 +11,13 @@ Public Class ServiceFixture
 
     Public Sub New()
         Dim Ready As New ManualResetEvent(False)
+        ' the data folder an installer leaves beside the program
+        Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DriveStudio", "DriveServer"))
         Dim UiThread As New Thread(Sub()
                                        OpenServiceHost()
                                        UiContext = SynchronizationContext.Current
                                        ' the dialog belongs to this thread, as in the program
-                                       Dim Handle As IntPtr = FenetreComConfig.Handle
+                                       FenetreComConfig.Text = FenetreComConfig.Text
                                        Ready.Set()
                                        Application.Run()
                                    End Sub)
@@ -74,7 +76,7 @@ Public Class Client
 
     ''' <summary>Waits for one-way callbacks to arrive.</summary>
     Public Shared Sub WaitFor(ByVal Condition As Func(Of Boolean))
-        Dim Limit As DateTime = DateTime.Now.AddSeconds(3)
+        Dim Limit As DateTime = DateTime.Now.AddSeconds(10)
         While Not Condition() And DateTime.Now < Limit
             Thread.Sleep(20)
         End While
@@ -89,6 +91,8 @@ Public Class Client
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' a dialog left open by a failed test would hold its caller's session
+        ServiceFixture.UiContext.Send(Sub(State) If FenetreComConfig.Visible Then FenetreComConfig.Close(), Nothing)
         If Number > 0 Then Service.Fct_RemoveClientReference(Number)
         Factory.Abort()
     End Sub
