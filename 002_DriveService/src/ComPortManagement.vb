@@ -543,7 +543,7 @@ Module ComPortManagement
 
                     If XBus_NbOcLeft >= 50 Then
                         ' pourcentage de progression de la tâche
-                        Cpt = XBus_NbOcLeft - IndexBufferLecture + 1
+                        Cpt = XBus_NbOcLeft - IndexBufferLecture - 1
                         If IdentClient(ClientNumber).WithNotification Then
                             If Math.Abs(NotifTimer - DateAndTime.Timer) > 1 Then
                                 IdentClient(ClientNumber).Callback.Sub_ServerCommandProgress(XBus_NbOcLeft, Cpt)

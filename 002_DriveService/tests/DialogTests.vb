@@ -7,16 +7,16 @@ Public Class DialogTests
         Return ServiceFixture.OnUi(Work)
     End Function
 
-    Private Shared Sub Ui(ByVal Work As Action)
+    Friend Shared Sub Ui(ByVal Work As Action)
         ServiceFixture.UiContext.Send(Sub(State) Work(), Nothing)
     End Sub
 
-    Private Shared Sub Click(ByVal Button As Object)
+    Friend Shared Sub Click(ByVal Button As Object)
         Ui(Sub() Button.PerformClick())
     End Sub
 
     ''' <summary>A client's Fct_CommConfig, running until the dialog closes: {state, type, description}.</summary>
-    Private Shared Function ShowDialog(ByVal Caller As Client) As Task(Of Object())
+    Friend Shared Function ShowDialog(ByVal Caller As Client) As Task(Of Object())
         ' shown once the dialog has loaded and become visible
         Dim Opened As New ManualResetEvent(False)
         Dim Handler As EventHandler = Sub(Sender, E) If FenetreComConfig.Visible Then Opened.Set()
