@@ -51,14 +51,19 @@ Public Class Client
 
     Public ReadOnly Notifications As New List(Of String)
     Public ReadOnly Progress As New List(Of Integer())
-    Public ReadOnly Factory As DuplexChannelFactory(Of IDriveService)
-    Public ReadOnly Service As IDriveService
+    Public Factory As DuplexChannelFactory(Of IDriveService)
+    Public Service As IDriveService
     Public Number As Short
 
     Public Sub New(Optional ByVal WithNotification As Boolean = False, Optional ByVal Register As Boolean = True)
-        Factory = New DuplexChannelFactory(Of IDriveService)(New InstanceContext(Me), New NetTcpBinding(SecurityMode.None),
-                                                           ServiceHost.Description.Endpoints(0).Address)
-        Service = Factory.CreateChannel()
+        ' Mono's net.tcp now and then never answers a session's opening: open again
+        For Attempt = 1 To 3
+            Factory = New DuplexChannelFactory(Of IDriveService)(New InstanceContext(Me), New NetTcpBinding(SecurityMode.None),
+                                                               ServiceHost.Description.Endpoints(0).Address)
+            Service = Factory.CreateChannel()
+            If Tasks.Task.Run(Sub() CType(Service, ICommunicationObject).Open()).Wait(5000) Then Exit For
+            Factory.Abort()
+        Next
         If Register Then Number = Service.Fct_AddClientReference(WithNotification)
     End Sub
 
