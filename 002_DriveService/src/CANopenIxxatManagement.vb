@@ -108,7 +108,7 @@ Module CANopenIxxatManagement
 
     ''' <summary>
     ''' Sends one SDO request on SDO_TransmitIdentifier and waits up to Var_COM_TIMEOUT seconds
-    ''' for the reply on SDO_ReceiveIdentifier.
+    ''' for the reply on SDO_ReceiveIdentifier. An abort reply sets AbortCode and gives False.
     ''' </summary>
     Private Function EchangeSDO(ByVal Requete() As Byte, ByRef Reponse() As Byte) As Boolean
         Dim Message As ICanMessage = Nothing
@@ -135,6 +135,10 @@ Module CANopenIxxatManagement
                     For i = 0 To 7
                         Reponse(i) = Message(i)
                     Next
+                    If Reponse(0) = &H80 Then
+                        AbortCode = BitConverter.ToInt32(Reponse, 4)
+                        Return False
+                    End If
                     Return True
                 End If
             End While
@@ -180,10 +184,6 @@ Module CANopenIxxatManagement
         Requete(3) = SousIndex And &HFF
 
         If Not EchangeSDO(Requete, Reponse) Then Return False
-        If Reponse(0) = &H80 Then
-            AbortCode = BitConverter.ToInt32(Reponse, 4)
-            Return False
-        End If
 
         If NbOctets = 0 Then
             If (Reponse(0) And &HE0) <> &H40 Then Return False
@@ -216,10 +216,6 @@ Module CANopenIxxatManagement
             End If
 
             If Not EchangeSDO(Requete, Reponse) Then Return False
-            If Reponse(0) = &H80 Then
-                AbortCode = BitConverter.ToInt32(Reponse, 4)
-                Return False
-            End If
 
             If NbOctets = 0 Then
                 If (Reponse(0) And &HF0) <> Toggle Then Return False
