@@ -11,20 +11,26 @@ Public Class ServiceFixture
 
     Public Sub New()
         Dim Ready As New ManualResetEvent(False)
+        Dim Failure As Exception = Nothing
         ' the data folder an installer leaves beside the program
         Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DriveStudio", "DriveServer"))
         Dim UiThread As New Thread(Sub()
-                                       OpenServiceHost()
-                                       UiContext = SynchronizationContext.Current
-                                       ' the dialog belongs to this thread, as in the program
-                                       FenetreComConfig.Text = FenetreComConfig.Text
+                                       Try
+                                           OpenServiceHost()
+                                           UiContext = SynchronizationContext.Current
+                                           ' the dialog belongs to this thread, as in the program
+                                           FenetreComConfig.Text = FenetreComConfig.Text
+                                       Catch Ex As Exception
+                                           Failure = Ex
+                                       End Try
                                        Ready.Set()
-                                       Application.Run()
+                                       If Failure Is Nothing Then Application.Run()
                                    End Sub)
         UiThread.SetApartmentState(ApartmentState.STA)
         UiThread.IsBackground = True
         UiThread.Start()
         Ready.WaitOne()
+        If Failure IsNot Nothing Then Throw New InvalidOperationException("The service did not start", Failure)
     End Sub
 
     Public Shared Function OnUi(Of T)(ByVal Work As Func(Of T)) As T
