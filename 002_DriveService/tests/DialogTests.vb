@@ -45,6 +45,8 @@ Public Class DialogTests
         Using First As New Client(), Second As New Client()
             File.Delete(SavedFile())
             Dim Shown = ShowDialog(First)
+            ' shown by the Forms thread, whatever thread the call came in on
+            Assert.False(OnUi(Function() FenetreComConfig.InvokeRequired))
             Assert.True(OnUi(Function() FenetreComConfig.Opt_Serial.Checked And FenetreComConfig.GB_Serial.Visible))
             Assert.False(OnUi(Function() FenetreComConfig.Opt_Ethercat.Visible))
             ' the row of the hidden option is taken out of the frame
