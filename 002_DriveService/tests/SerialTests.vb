@@ -111,6 +111,8 @@ Public Class SerialTests
             Dim Data() As Byte = Nothing
             Assert.Equal(1, User.Read(1, "1000", "0", Data))
             Assert.Equal(&H20192, BitConverter.ToInt32(Data, 0))
+            ' the drive's output arrives on its own
+            Client.WaitFor(Function() Drive.Output.Contains("error frame"))
             Assert.Contains("error frame", Drive.Output)
             User.Service.Sub_StopPeripheral()
         End Using
