@@ -1,5 +1,3 @@
-Imports System.Text
-
 ''' <summary>
 ''' The serial link against the stand-in drive (stubs/SerialDrive) on a pty pair made by socat,
 ''' whose service end is COM&lt;n&gt; in the working directory. Needs stubs/ptyshim in LD_PRELOAD.
@@ -73,17 +71,8 @@ Public Class SerialTests
     Public Sub ReadsAndWritesExpeditedAndSegmentedWithProgressAndAbortCodes()
         Using Drive As New DriveOnPty(7), User As New Client(True)
             Connect(User, 7)
+            User.ReadsBackExpeditedAndSegmented(New Byte() {6, 0})
             Dim Data() As Byte = Nothing
-            Assert.Equal(1, User.Write(1, "6040", "0", New Byte() {6, 0}))
-            Assert.Equal(1, User.Read(1, "6040", "0", Data))
-            Assert.Equal(New Byte() {6, 0}, Data)
-
-            Assert.Equal(1, User.Read(1, "1008", "0", Data))
-            Dim Name As String = Encoding.ASCII.GetString(Data)
-            Assert.StartsWith("Stand-in drive", Name)
-            Client.WaitFor(Function() User.Progress.Count >= 2)
-            Assert.Equal({Name.Length, Name.Length - 7}, User.Progress(0))
-            Assert.Equal({Name.Length, 0}, User.Progress(User.Progress.Count - 1))
 
             User.Progress.Clear()
             Dim Long60(59) As Byte

@@ -101,6 +101,21 @@ Public Class Client
         Return Service.Fct_WritePort(Number, NodeID, Index, SubIndex, Data, 1)
     End Function
 
+    ''' <summary>Writes 6040 and reads it back, then reads the segmented 1008 with its progress.</summary>
+    Public Sub ReadsBackExpeditedAndSegmented(ByVal ControlWord() As Byte)
+        Dim Data() As Byte = Nothing
+        Assert.Equal(1, Write(1, "6040", "0", ControlWord))
+        Assert.Equal(1, Read(1, "6040", "0", Data))
+        Assert.Equal(ControlWord, Data)
+
+        Assert.Equal(1, Read(1, "1008", "0", Data))
+        Dim Name As String = Text.Encoding.ASCII.GetString(Data)
+        Assert.StartsWith("Stand-in drive", Name)
+        WaitFor(Function() Progress.Count >= 2)
+        Assert.Equal({Name.Length, Name.Length - 7}, Progress(0))
+        Assert.Equal({Name.Length, 0}, Progress(Progress.Count - 1))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ' a dialog left open by a failed test would hold its caller's session
         ServiceFixture.UiContext.Send(Sub(State) If FenetreComConfig.Visible Then FenetreComConfig.Close(), Nothing)

@@ -122,17 +122,8 @@ Public Class ServiceTests
     Public Sub CanReadsAndWritesExpeditedAndSegmentedWithProgress()
         Using Can As New Client(True)
             Assert.True(ConnectCan())
+            Can.ReadsBackExpeditedAndSegmented(New Byte() {&HF, 0})
             Dim Data() As Byte = Nothing
-            Assert.Equal(1, Can.Write(1, "6040", "0", New Byte() {&HF, 0}))
-            Assert.Equal(1, Can.Read(1, "6040", "0", Data))
-            Assert.Equal(New Byte() {&HF, 0}, Data)
-
-            Assert.Equal(1, Can.Read(1, "1008", "0", Data))
-            Dim Name As String = Encoding.ASCII.GetString(Data)
-            Assert.StartsWith("Stand-in drive", Name)
-            Client.WaitFor(Function() Can.Progress.Count >= 2)
-            Assert.Equal({Name.Length, Name.Length - 7}, Can.Progress(0))
-            Assert.Equal({Name.Length, 0}, Can.Progress(Can.Progress.Count - 1))
 
             Dim Long60(59) As Byte
             For i = 0 To 59
