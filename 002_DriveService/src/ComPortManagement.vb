@@ -576,11 +576,10 @@ Module ComPortManagement
     Private Sub TranstmitErrFrame()
         ' on transmet une trame d'erreur
         ComPort.DiscardInBuffer()
-        RSSDOClient(1) = c_RS_ERRMSGTYPE
-        ' Error frame: start mark, error type and node id, three bytes in all. Byte 1 of the
-        ' request buffer now holds the error type.
-        RSSDOClient(3) = RSSDOClient(1) Xor RSSDOClient(2)
-        ComPort.Write(RSSDOClient, 0, 3)
+        ' Error frame: start mark, error type, node id and the check byte type Xor node, four
+        ' bytes in all, in a buffer of its own so the request can still be sent again.
+        Dim ErrFrame() As Byte = {RSSDOClient(0), c_RS_ERRMSGTYPE, RSSDOClient(2), c_RS_ERRMSGTYPE Xor RSSDOClient(2)}
+        ComPort.Write(ErrFrame, 0, 4)
     End Sub
 
     ''' <summary>

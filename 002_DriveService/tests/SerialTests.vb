@@ -94,15 +94,19 @@ Public Class SerialTests
 
     <Fact>
     Public Sub BadChecksumIsAnsweredWithAnErrorFrameAndTheReadCompletes()
-        ' replies 1 and 2 are the speed probe and the speed write of the connect
-        Using Drive As New DriveOnPty(7, "--corrupt 3"), User As New Client()
+        ' replies 1 and 2 are the speed probe and the speed write of the connect; 5 is the first
+        ' segment of 1008, after its initiate (4)
+        Using Drive As New DriveOnPty(7, "--corrupt 3,5"), User As New Client()
             Connect(User, 7)
             Dim Data() As Byte = Nothing
             Assert.Equal(1, User.Read(1, "1000", "0", Data))
             Assert.Equal(&H20192, BitConverter.ToInt32(Data, 0))
-            ' the drive's output arrives on its own
+            ' the drive's output arrives on its own; it takes only an error frame with its check byte
             Client.WaitFor(Function() Drive.Output.Contains("error frame"))
             Assert.Contains("error frame", Drive.Output)
+            ' the segment requests after an error frame go out as they were
+            Assert.Equal(1, User.Read(1, "1008", "0", Data))
+            Assert.StartsWith("Stand-in drive", Text.Encoding.ASCII.GetString(Data))
             User.Service.Sub_StopPeripheral()
         End Using
     End Sub

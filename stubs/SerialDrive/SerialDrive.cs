@@ -1,9 +1,10 @@
 // Stand-in for a drive on a serial cable. It opens one end of a pty pair (the other end is the
 // service's COM<n>) and answers the service's 12-byte frames: start mark, message type, node id,
 // 8 bytes of CANopen SDO, XOR checksum of bytes 1 to 10. A request with a bad checksum is answered
-// with an error frame; the service's error frame makes it send its last reply again. SDOs go to
-// StandIn.SdoServer (object 0x2300 sub 1 holds the baud rate).
-// Usage: mono SerialDrive.exe PTY [--corrupt N]   (N: the Nth reply goes out with a bad checksum)
+// with an error frame (start mark, type, node id, type XOR node); the service's error frame, when
+// its check byte is right, makes it send its last reply again. SDOs go to StandIn.SdoServer
+// (object 0x2300 sub 1 holds the baud rate).
+// Usage: mono SerialDrive.exe PTY [--corrupt N[,N...]]   (the Nth replies go out with a bad checksum)
 using System;
 using System.IO;
 using StandIn;
@@ -28,7 +29,7 @@ class SerialDrive
 
     static int Main(string[] args)
     {
-        int corrupt = args.Length > 2 && args[1] == "--corrupt" ? int.Parse(args[2]) : 0;
+        string[] corrupt = args.Length > 2 && args[1] == "--corrupt" ? args[2].Split(',') : new string[0];
         SdoServer server = new SdoServer();
         byte[] last = null;
         int replies = 0;
@@ -45,7 +46,9 @@ class SerialDrive
                 int type = port.ReadByte();
                 if (type == ErrorType)
                 {
-                    port.ReadByte();
+                    int node = port.ReadByte();
+                    if (port.ReadByte() != (ErrorType ^ node))
+                        continue;
                     Console.WriteLine("error frame");
                     if (last != null)
                         Send(port, last);
@@ -74,7 +77,7 @@ class SerialDrive
                 last[2] = request[2];
                 reply.CopyTo(last, 3);
                 last[11] = Checksum(last);
-                if (++replies == corrupt)
+                if (Array.IndexOf(corrupt, (++replies).ToString()) >= 0)
                 {
                     byte[] bad = (byte[])last.Clone();
                     bad[11] ^= 0xFF;
