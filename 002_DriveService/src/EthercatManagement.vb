@@ -136,7 +136,7 @@ Module EthercatManagement
             If result = -500 Then
                 ' Only a -500 result carries an abort code. Codes with the top bit set are not
                 ' stored, and AbortCode then keeps its previous value.
-                If (errcode And &H80000000) <> &H80000000 Then
+                If (errcode And &H80000000UI) <> &H80000000UI Then
                     AbortCode = errcode
                 End If
             End If
