@@ -122,9 +122,9 @@ Module EthercatManagement
         Dim Started As DateTime = DateTime.Now
         Try
             If NbOctets = 0 Then
-                result = EcMaster.SDOr(NodeID, Index, SousIndex, NbOctets, Donnees, errcode, 1, sdoerr)
+                result = EcMaster.SDOr(NodeID, Index, SousIndex, NbOctets, Donnees, errcode, TimeOut_s, sdoerr)
             Else
-                result = EcMaster.SDOw(NodeID, Index, SousIndex, NbOctets, Donnees, errcode, 1, sdoerr)
+                result = EcMaster.SDOw(NodeID, Index, SousIndex, NbOctets, Donnees, errcode, TimeOut_s, sdoerr)
             End If
         Catch ex As Exception
             result = -10000
