@@ -74,6 +74,12 @@ Public NotInheritable Class ComConfig
                 End If
 
             Catch ex As Exception
+                ' A failure once the link is up (saving the configuration) closes the link again.
+                If CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Connected Then
+                    If Opt_Serial.Checked Then RS232_Disconnect()
+                    If Opt_CanIxxat.Checked Then CAN_IXXAT_Disconnect()
+                    If Opt_Ethercat.Checked Then Ethercat_Disconnect()
+                End If
                 DeverrouillerInterface()
                 CommunicationConfig.PeripheralInfos = ""
                 CommunicationConfig.PeripheralState = IDriveService.PeripheralState.Unknown
