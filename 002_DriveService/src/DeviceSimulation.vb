@@ -71,8 +71,9 @@ Friend Module DeviceSimulation
         Dim k As Integer
 
         LineRead = ""
+        Dim objReader As System.IO.StreamReader = Nothing
         Try
-            Dim objReader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(FilePath)
+            objReader = My.Computer.FileSystem.OpenTextFileReader(FilePath)
             FlagStream = False
             While Not objReader.EndOfStream And Not FlagStream
                 LineRead = objReader.ReadLine()
@@ -95,7 +96,10 @@ Friend Module DeviceSimulation
                     FirstPos = InStr(1, LineRead, "=")
                     PotentialDataValue = Mid$(LineRead, 1, SearchPos - 1)
                     ' A "0x" or "0X" field gives up to 4 hex digits after the prefix. A plain
-                    ' decimal field is converted to hex.
+                    ' decimal field is converted to hex. A field that is neither reads as 0, not
+                    ' as the previous line's value.
+                    IndexValue = ""
+                    SsIndexValue = ""
                     If InStr(1, PotentialDataValue, "0x") <> 0 Then
                         IndexValue = Mid$(PotentialDataValue, InStr(1, PotentialDataValue, "0x") + 2, 4)
                     ElseIf InStr(1, PotentialDataValue, "0X") <> 0 Then
@@ -194,6 +198,7 @@ Friend Module DeviceSimulation
             End If
 
         Catch
+            If objReader IsNot Nothing Then objReader.Close()
             Return False
         End Try
 
