@@ -20,8 +20,9 @@ Public Class AllDriveServices
 
             Try
                 'recup du repertoire des dossiers bddrives.xml et dossier_config.xml
-                Dim reg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders")
-                AllUsersDataPath = reg.GetValue("Common AppData")
+                Using reg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders")
+                    AllUsersDataPath = reg.GetValue("Common AppData")
+                End Using
             Catch
                 ' If the shared data folder cannot be read from the registry, files are looked up
                 ' next to the executable.
