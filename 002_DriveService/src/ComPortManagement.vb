@@ -695,8 +695,10 @@ Module ComPortManagement
                         TK_timeout = DateAndTime.Timer + Var_COM_TIMEOUT
                     End If
                 End If
-            ElseIf DateAndTime.Timer > TK_timeout Then
+            ElseIf (DateAndTime.Timer - TK_timeout + 172800) Mod 86400 < 43200 Then
                 ' leve une erreur en cas de time out
+                ' (Timer starts again from 0 at midnight, so the time past the deadline is taken
+                ' modulo a day, and up to half a day past it counts as late.)
                 RspErrCpt = RspErrCpt + 35
                 ' Timeouts have the higher limit of 200. From zero, the sixth timeout in a row
                 ' (210) sets CommError, and each earlier one resends the request and restarts the
