@@ -143,7 +143,9 @@ Module CANopenIxxatManagement
                 End If
             End While
             CanRxEvent.WaitOne(10)
-        Loop While DateAndTime.Timer < Limite
+            ' Timer starts again from 0 at midnight, so the time past the deadline is taken
+            ' modulo a day, as in the serial link.
+        Loop While (DateAndTime.Timer - Limite + 172800) Mod 86400 >= 43200
         Return False
     End Function
 
