@@ -14,6 +14,10 @@ Public Class SerialTests
 
         Public Sub New(ByVal Port As Integer, Optional ByVal DriveArguments As String = "")
             Dim Folder As String = Environment.CurrentDirectory
+            ' the links of the last pair stay when its socat is killed: gone, they are not taken
+            ' for the new ones
+            File.Delete(Folder & "/COM" & Port)
+            File.Delete(Folder & "/drive" & Port)
             Socat = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & Folder & "/COM" & Port & " pty,raw,echo=0,link=" & Folder & "/drive" & Port) With {.UseShellExecute = False})
             Client.WaitFor(Function() File.Exists(Folder & "/drive" & Port))
             Drive = New Process With {.StartInfo = New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SerialDrive.exe") & """ " & Folder & "/drive" & Port & " " & DriveArguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}}
