@@ -192,28 +192,26 @@ internal partial class Module1
     /// </summary>
     internal static unsafe int ec_setupdatagram(void* frame, byte com, byte idx, ushort ADP, ushort ADO, ushort length, void* data)
     {
-        ec_comt* datagram;
         byte* frameBytes = (byte*)frame;
-        datagram = (ec_comt*)((nint)frameBytes + 14);
-        *(short*)datagram = (short)(length + 4108);
-        *(byte*)((nint)datagram + 2) = com;
-        *(byte*)((nint)datagram + 3) = idx;
-        *(ushort*)((nint)datagram + 4) = ADP;
-        *(ushort*)((nint)datagram + 6) = ADO;
-        *(ushort*)((nint)datagram + 8) = length;
+        ec_comt* datagram = (ec_comt*)(frameBytes + 14);
+        datagram->elength = (ushort)(length + 4108);
+        datagram->command = com;
+        datagram->index = idx;
+        datagram->ADP = ADP;
+        datagram->ADO = ADO;
+        datagram->dlength = length;
         // A zero length skips the copy, so data may then be null. The trailing zeros and the
         // buffer length are still written.
         if (length > 0)
         {
-            memcpy((void*)((nint)frameBytes + 26), data, (uint)length);
+            memcpy(frameBytes + 26, data, length);
         }
-        *(sbyte*)((nint)frameBytes + (length + 26)) = 0;
-        *(sbyte*)((nint)frameBytes + (length + 27)) = 0;
+        frameBytes[length + 26] = 0;
+        frameBytes[length + 27] = 0;
         // ec_adddatagram reads this value to find where the next datagram starts, so it must stay
         // in step with the bytes written here.
         ec_txbuflength = length + 28;
-        int result = 0;
-        return result;
+        return 0;
     }
 
     /// <summary>
@@ -224,36 +222,34 @@ internal partial class Module1
     /// </summary>
     internal static unsafe int ec_adddatagram(void* frame, byte com, byte idx, [MarshalAs(UnmanagedType.U1)] bool more, ushort ADP, ushort ADO, ushort length, void* data)
     {
-        ec_comt* datagram;
-        ushort previousLength;
         byte* frameBytes = (byte*)frame;
-        previousLength = (ushort)ec_txbuflength;
-        datagram = (ec_comt*)((nint)frameBytes + 14);
-        *(short*)datagram = (short)(*(ushort*)datagram + 12 + length);
-        *(short*)((nint)datagram + 8) = (short)(*(ushort*)((nint)datagram + 8) | 32768);
+        ushort previousLength = (ushort)ec_txbuflength;
+        ec_comt* datagram = (ec_comt*)(frameBytes + 14);
+        datagram->elength = (ushort)(datagram->elength + 12 + length);
+        datagram->dlength = (ushort)(datagram->dlength | 32768);
         // The new header starts two bytes before the previous end, so it begins on the two zero
         // bytes that ended the previous datagram.
-        datagram = (ec_comt*)((nint)frameBytes + (previousLength - 2));
-        *(byte*)((nint)datagram + 2) = com;
-        *(byte*)((nint)datagram + 3) = idx;
-        *(ushort*)((nint)datagram + 4) = ADP;
-        *(ushort*)((nint)datagram + 6) = ADO;
+        datagram = (ec_comt*)(frameBytes + (previousLength - 2));
+        datagram->command = com;
+        datagram->index = idx;
+        datagram->ADP = ADP;
+        datagram->ADO = ADO;
         // The top bit of the new datagram's length field is set only when more is true.
         if (more)
         {
-            *(short*)((nint)datagram + 8) = (short)(length | 32768);
+            datagram->dlength = (ushort)(length | 32768);
         }
         else
         {
-            *(ushort*)((nint)datagram + 8) = length;
+            datagram->dlength = length;
         }
 
         if (length > 0)
         {
-            memcpy((void*)((nint)frameBytes + (previousLength + 12 - 2)), data, (uint)length);
+            memcpy(frameBytes + (previousLength + 12 - 2), data, length);
         }
-        *(sbyte*)((nint)frameBytes + (previousLength + 12 - 2 + length)) = 0;
-        *(sbyte*)((nint)frameBytes + (previousLength + 12 - 2 + length + 1)) = 0;
+        frameBytes[previousLength + 12 - 2 + length] = 0;
+        frameBytes[previousLength + 12 - 2 + length + 1] = 0;
         // The new end is the old end, plus 10 bytes of header past the overlap, plus the data,
         // plus 2 trailing zeros. Later appends depend on this value.
         ec_txbuflength = previousLength + 12 - 2 + 2 + length;
@@ -267,7 +263,7 @@ internal partial class Module1
     /// </summary>
     internal static unsafe void ec_clearmbx(MailboxBuffer* Mbx)
     {
-        memset((void*)Mbx, 0, 22u);
+        memset(Mbx, 0, 22u);
     }
 
     /// <summary>
@@ -285,7 +281,7 @@ internal partial class Module1
         if (mbxLength > 0)
         {
             mbxAddress = 5120;
-            wkc = ec_FPWR(slave, mbxAddress, mbxLength, (void*)mbx);
+            wkc = ec_FPWR(slave, mbxAddress, mbxLength, mbx);
             // A zero work counter means no slave took the write. It is retried exactly once, and
             // only if ec_mbxempty reports a positive value.
             if (wkc == 0)
@@ -293,7 +289,7 @@ internal partial class Module1
                 mbxEmpty = ec_mbxempty(slave);
                 if (mbxEmpty > 0)
                 {
-                    wkc = ec_FPWR(slave, mbxAddress, mbxLength, (void*)mbx);
+                    wkc = ec_FPWR(slave, mbxAddress, mbxLength, mbx);
                 }
             }
             if (wkc < 0)
@@ -318,8 +314,7 @@ internal partial class Module1
             ec_clearmbx(pMbxIn);
             result = ec_mbxreceive(slave, pMbxIn, timeout);
         }
-        else
-            if (result == -740)
+        else if (result == -740)
         {
             ec_clearmbx(pMbxIn);
             result = ec_mbxreceive(slave, pMbxIn, timeout);
@@ -338,10 +333,9 @@ internal partial class Module1
         // succeeded.
         if (result > 0)
         {
-            ec_mbxheadert* inHeader;
+            ec_mbxheadert* inHeader = (ec_mbxheadert*)pMbxIn;
             ec_mbxheadert* outHeader = (ec_mbxheadert*)pMbxOut;
-            inHeader = (ec_mbxheadert*)pMbxIn;
-            if (*(ushort*)outHeader != *(ushort*)inHeader || (*(byte*)((nint)outHeader + 5) & 15) != (*(byte*)((nint)inHeader + 5) & 15))
+            if (outHeader->length != inHeader->length || (outHeader->mbxtype & 15) != (inHeader->mbxtype & 15))
             {
                 return -263;
             }
@@ -351,15 +345,12 @@ internal partial class Module1
 
     internal static unsafe string char2string(sbyte* @in)
     {
-        string result = null;
-        result = new string(@in);
-        return result;
+        return new string(@in);
     }
 
     internal static unsafe int GetLocalTimeSafe(tm* _Tm, long* _Time)
     {
-        int ret = _localtime64_s(_Tm, _Time);
-        return ret;
+        return _localtime64_s(_Tm, _Time);
     }
 
     /// <summary>
@@ -368,7 +359,6 @@ internal partial class Module1
     /// </summary>
     internal static unsafe int CopyStringSafe(StringBuffer* _Dest, sbyte* _Source)
     {
-        int ret = strcpy_s((sbyte*)_Dest, 255u, _Source);
-        return ret;
+        return strcpy_s((sbyte*)_Dest, 255u, _Source);
     }
 }

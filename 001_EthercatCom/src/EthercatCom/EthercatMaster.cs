@@ -32,10 +32,9 @@ namespace EthercatCom
                                      bool LastSeg)
 
         {
-            bool yes = true;
             // Progress is forwarded to OnSdoProgress only while ReportSdoProgress is set; it
             // starts false.
-            if (mReportSdoProgress == yes)
+            if (mReportSdoProgress)
             {
                 raise_OnSdoProgress(TotalBytes,
                                       BytesRemaining,
@@ -194,13 +193,12 @@ namespace EthercatCom
        // Declare the event.
         public event SdoProgressHandler OnSdoProgress;
 
-        protected void raise_OnSdoProgress(UInt32 value0, UInt32 value1, bool value2, bool value3)
+        protected void raise_OnSdoProgress(UInt32 TotalBytes, UInt32 BytesRemaining, bool FirstSeg, bool LastSeg)
         {
-            SdoProgressHandler temp3 = null;
-            temp3 = OnSdoProgress;
-            if (temp3 != null)
+            SdoProgressHandler handler = OnSdoProgress;
+            if (handler != null)
             {
-                temp3(value0, value1, value2, value3);
+                handler(TotalBytes, BytesRemaining, FirstSeg, LastSeg);
             }
         }  
         #endregion    
