@@ -186,16 +186,16 @@ namespace EthercatCom.Tests
             for (int i = 0; i < 64; i++)
                 frame[i] = 0xEE;
 
-            Module1.ec_setupdatagram(frame, 4, 9, 0x1001, 0x0130, 4, data);
-            Assert.Equal(32, Module1.ec_txbuflength);
+            EthercatBus.ec_setupdatagram(frame, 4, 9, 0x1001, 0x0130, 4, data);
+            Assert.Equal(32, EthercatBus.ec_txbuflength);
             Assert.Equal(4 + 4108, *(ushort*)(frame + 14));
             Assert.Equal(4, frame[16]);
             Assert.Equal(0x1001, *(ushort*)(frame + 18));
             Assert.Equal(0xA3, frame[29]);
             Assert.Equal(0, frame[30] | frame[31]);
 
-            Assert.Equal(28, Module1.ec_adddatagram(frame, 5, 10, false, 0x1002, 0x1400, 6, data));
-            Assert.Equal(50, Module1.ec_txbuflength);
+            Assert.Equal(28, EthercatBus.ec_adddatagram(frame, 5, 10, false, 0x1002, 0x1400, 6, data));
+            Assert.Equal(50, EthercatBus.ec_txbuflength);
             Assert.Equal(4 + 4108 + 12 + 6, *(ushort*)(frame + 14));
             Assert.Equal(0x8004, *(ushort*)(frame + 22));
             Assert.Equal(5, frame[32]);
@@ -214,11 +214,11 @@ namespace EthercatCom.Tests
             mMaster.SDOr(1, 0x1000, 0, 0, ref data, ref abort, 1, ref sdoErr);
 
             MailboxBuffer request, reply;
-            Module1.ec_clearmbx(&request);
+            EthercatBus.ec_clearmbx(&request);
             byte* o = (byte*)&request;
             o[0] = 10;
             o[5] = 0x04; // not CoE: the slave answers with a mailbox error
-            Assert.Equal(-263, Module1.ec_mbxsendreceive(1, &request, &reply, 1000));
+            Assert.Equal(-263, EthercatBus.ec_mbxsendreceive(1, &request, &reply, 1000));
         }
     }
 }

@@ -23,7 +23,7 @@ namespace EthercatCom
             byte[] source = Encoding.ASCII.GetBytes("rpcap://\0");
             fixed (byte* src = source)
             {
-                if (Module1.pcap_findalldevs_ex((sbyte*)src, null, &alldevs, errbuf) == -1)
+                if (EthercatBus.pcap_findalldevs_ex((sbyte*)src, null, &alldevs, errbuf) == -1)
                     return -1;
             }
             ListStr.Clear();
@@ -33,7 +33,7 @@ namespace EthercatCom
                 mNicNames.Add(new string(d->name));
                 ListStr.Add(d->description != null ? new string(d->description) : new string(d->name));
             }
-            Module1.pcap_freealldevs(alldevs);
+            EthercatBus.pcap_freealldevs(alldevs);
             return ListStr.Count;
         }
 
@@ -102,20 +102,20 @@ namespace EthercatCom
             fixed (byte* src = name)
             {
                 // promiscuous, no capture of our own frames, most responsive
-                handle = Module1.pcap_open((sbyte*)src, 65536, 1 | 8 | 16, -1, null, errbuf);
+                handle = EthercatBus.pcap_open((sbyte*)src, 65536, 1 | 8 | 16, -1, null, errbuf);
             }
             if (handle == null)
                 return -1;
-            Module1.ec_handle = handle;
+            EthercatBus.ec_handle = handle;
             return 1;
         }
 
         private unsafe int CloseNIC()
         {
-            if (Module1.ec_handle == null)
+            if (EthercatBus.ec_handle == null)
                 return 0;
-            Module1.pcap_close(Module1.ec_handle);
-            Module1.ec_handle = null;
+            EthercatBus.pcap_close(EthercatBus.ec_handle);
+            EthercatBus.ec_handle = null;
             return 1;
         }
 
@@ -125,11 +125,11 @@ namespace EthercatCom
         private unsafe int ec_setupnic()
         {
             byte dummy = 0;
-            int count = Module1.ec_srconfirm(Module1.EC_CMD_BRD, 0, 0, 1, &dummy, 100);
+            int count = EthercatBus.ec_srconfirm(EthercatBus.EC_CMD_BRD, 0, 0, 1, &dummy, 100);
             for (int pos = 0; pos < count && pos < mSlaveCfg.Count; pos++)
             {
                 ushort address = mSlaveCfg[pos];
-                Module1.ec_srconfirm(Module1.EC_CMD_APWR, (ushort)(-pos), 0x10, 2, &address, 100);
+                EthercatBus.ec_srconfirm(EthercatBus.EC_CMD_APWR, (ushort)(-pos), 0x10, 2, &address, 100);
             }
             return count;
         }
@@ -143,7 +143,7 @@ namespace EthercatCom
             if (mSlaveConnected[NodeID] == 0)
             {
                 ushort address = 0;
-                if (Module1.ec_FPRD((ushort)NodeID, 0x10, 2, &address) < 1)
+                if (EthercatBus.ec_FPRD((ushort)NodeID, 0x10, 2, &address) < 1)
                     return -20;
                 mSlaveConnected[NodeID] = 1;
             }
@@ -158,14 +158,14 @@ namespace EthercatCom
         {
             MailboxBuffer mbxOut, mbxIn;
             byte* o = (byte*)&mbxOut;
-            Module1.ec_clearmbx(&mbxOut);
+            EthercatBus.ec_clearmbx(&mbxOut);
             o[0] = 10;
             mMbxCounter = (byte)(mMbxCounter % 7 + 1);
             o[5] = (byte)(0x03 | (mMbxCounter << 4));
             o[7] = 0x20;
             for (int i = 0; i < 8; i++)
                 o[8 + i] = request[i];
-            int res = Module1.ec_mbxsendreceive((ushort)NodeID, &mbxOut, &mbxIn, TimeOut_s * 1000);
+            int res = EthercatBus.ec_mbxsendreceive((ushort)NodeID, &mbxOut, &mbxIn, TimeOut_s * 1000);
             if (res < 1)
             {
                 res = res < 0 ? res : -1;

@@ -1,7 +1,7 @@
 using System;
 using System.Runtime.InteropServices;
 
-// WinPcap and EtherCAT structures used by Module1, laid out as WinPcap (and the wpcap stand-in) hands them over.
+// WinPcap and EtherCAT structures used by EthercatBus, laid out as WinPcap (and the wpcap stand-in) hands them over.
 [StructLayout(LayoutKind.Sequential)]
 internal struct tm
 {
@@ -88,7 +88,7 @@ internal struct ec_mbxheadert
     public byte mbxtype;
 }
 
-internal partial class Module1
+internal partial class EthercatBus
 {
     internal const byte EC_CMD_APRD = 1;
     internal const byte EC_CMD_APWR = 2;
