@@ -16,7 +16,7 @@ Public Class AllDriveServices
             ReDim SimulDeviceList(0)
             SimulDeviceListIndex = 0
 
-            Var_COM_TIMEOUT = 1
+            Var_COM_TIMEOUT = c_COM_TIMEOUT
 
             Try
                 'recup du repertoire des dossiers bddrives.xml et dossier_config.xml
@@ -39,13 +39,13 @@ Public Class AllDriveServices
         ' The client number is slot + 1, so 0 marks a free slot. If all ten are taken, the loop
         ' ends with index 10 and 0 is returned.
         For index = 0 To 9 'max 10 clients
-            If Identclient(index).Number = 0 Then
+            If IdentClient(index).Number = 0 Then
                 IdentClient(index).Number = index + 1
                 IdentifierAttribue = index + 1
 
                 ' The callback is taken from the current WCF operation, so this must run inside a
                 ' service call.
-                Identclient(index).Callback = OperationContext.Current.GetCallbackChannel(Of IDriveCallbackService)
+                IdentClient(index).Callback = OperationContext.Current.GetCallbackChannel(Of IDriveCallbackService)
 
                 IdentClient(index).WithNotification = WithNotification
 
@@ -56,7 +56,7 @@ Public Class AllDriveServices
         Next index
 
         If index <= 9 Then
-            nbClients += 1
+            NbClients += 1
         Else
             IdentifierAttribue = 0
         End If
@@ -138,7 +138,7 @@ Public Class AllDriveServices
 
         'determination de l'index du client appelant
         For index = 0 To 9
-            If Identclient(index).Number = ClientNumber Then
+            If IdentClient(index).Number = ClientNumber Then
                 Exit For
             End If
         Next index
@@ -179,7 +179,7 @@ Public Class AllDriveServices
 
                 ' This branch is the only early exit in the Select, so it clears the busy flag
                 ' itself.
-                Case -1
+                Case DriveInterface.IDriveService.PeripheralTypes.NotConfigured
                     Fct_ReadPort = ServerReturnCode.ServerError
                     CommandeEnCours = False
                     Exit Function
@@ -222,8 +222,7 @@ L0:
         Dim indexsimul As Integer
 
         If CommandeEnCours Then
-            ' 2 is ServerBusy, and the 1 below is ServerOk.
-            Return 2
+            Return ServerReturnCode.ServerBusy
         End If
 
         CommandeEnCours = True
@@ -241,7 +240,7 @@ L0:
         ' A simulated device accepts any write as successful and touches nothing.
         If SimulDevice Then
             ' nothing
-            Fct_WritePort = 1
+            Fct_WritePort = ServerReturnCode.ServerOk
             CommandeEnCours = False
             Exit Function
 
@@ -252,7 +251,7 @@ L0:
 
         'determination de l'index du client
         For index = 0 To 9
-            If Identclient(index).Number = ClientNumber Then
+            If IdentClient(index).Number = ClientNumber Then
                 Exit For
             End If
         Next index
@@ -278,7 +277,7 @@ L0:
 
                 retour = Send_Ethercat_SDO(index, NodeID, "&h" & IndexParam, "&h" & SousIndexParam, NbOctets, DonneesAEcrire, TimeOutValue)
 
-            Case -1
+            Case DriveInterface.IDriveService.PeripheralTypes.NotConfigured
                 Fct_WritePort = ServerReturnCode.ServerError
                 CommandeEnCours = False
                 Exit Function
@@ -286,7 +285,7 @@ L0:
 
 
         If retour Then
-            Fct_WritePort = 1
+            Fct_WritePort = ServerReturnCode.ServerOk
         Else
             If AbortCode Then
                 Fct_WritePort = AbortCode
@@ -312,12 +311,12 @@ L0:
         For index = 0 To 9
             ' An unknown ClientNumber changes nothing, and the current count is still returned.
             If IdentClient(index).Number = ClientNumber Then
-                Identclient(index).Number = 0
+                IdentClient(index).Number = 0
 
                 IdentClient(index).WithNotification = False
                 IdentClient(index).Callback = Nothing
 
-                nbClients -= 1
+                NbClients -= 1
                 Exit For
             End If
         Next index
@@ -361,12 +360,8 @@ L0:
 
     Public Function Fct_ReadServerFeatures() As UInteger Implements IDriveService.Fct_ReadServerFeatures
 
-        Dim retour As UInt32
-
-        retour = 1
-
         'determine les fonctionnalités du serveur ( ex : pour le supporte ou non des notifications ...)
-        Return retour
+        Return 1
 
     End Function
 
