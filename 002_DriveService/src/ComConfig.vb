@@ -241,7 +241,6 @@ Public NotInheritable Class ComConfig
         ' An upper bound of 4 gives five slots, saved as PeripheralParam1..5. The unused ones are
         ' written empty, so the file always has all five.
         Dim PeriphParam(4) As String
-        Dim TxtNoeud As String
         Dim i As UInt16
 
         For i = 0 To 4

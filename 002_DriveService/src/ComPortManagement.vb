@@ -331,9 +331,6 @@ Module ComPortManagement
                         ' DoEvents keeps the UI responsive during long transfers. The frame
                         ' buffers are module-wide, so only one transfer may run at a time.
                         Application.DoEvents()
-                        If Client_X_idx >= 5640 Then
-                            Client_X_idx = Client_X_idx
-                        End If
                         ' Only 5 to 7 bytes get here, since 4 or fewer go in one frame. They fit a
                         ' single segment marked as last.
                         If NbOctets <= 7 Then

@@ -53,9 +53,7 @@ Friend Module DeviceSimulation
     ''' as an unreadable file or a value that does not fit a byte.
     ''' </summary>
     Private Function FindObjectInFile(ByVal FilePath As String, ByVal Index As String, ByVal SousIndex As String, ByRef Donnees() As Byte, ByVal UseComment As Boolean) As Boolean
-        Dim IndexPosition As Integer
         Dim FlagStream As Boolean
-        Dim DonneesExistantes As Boolean
         Dim LineRead As String
         Dim SdoValueStr As String
         Dim IndexValue As String = ""
@@ -66,8 +64,6 @@ Friend Module DeviceSimulation
         Dim SecondPos As Integer
         Dim SearchPos As Integer
         Dim PotentialDataValue As String = ""
-        Dim ConvertedValue As Long
-        Dim i As Integer
         Dim k As Integer
 
         LineRead = ""

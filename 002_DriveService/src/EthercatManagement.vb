@@ -1,7 +1,5 @@
 Module EthercatManagement
 
-    Dim SimulRead As Boolean = False
-
     ''' <summary>
     ''' WithEvents is needed so that ReportSdoProgress receives OnSdoProgress.
     ''' </summary>
@@ -101,8 +99,7 @@ Module EthercatManagement
 
     Public Sub Ethercat_Disconnect()
         Try
-            Dim ret As Integer
-            ret = EcMaster.CloseInterface()
+            EcMaster.CloseInterface()
         Catch ex As Exception
         End Try
     End Sub
@@ -119,7 +116,6 @@ Module EthercatManagement
         EcMaster.ReportSdoProgress = IdentClient(ClientNumber).WithNotification
 
         Dim result As Integer
-        Dim Started As DateTime = DateTime.Now
         Try
             If NbOctets = 0 Then
                 result = EcMaster.SDOr(NodeID, Index, SousIndex, NbOctets, Donnees, errcode, TimeOut_s, sdoerr)
