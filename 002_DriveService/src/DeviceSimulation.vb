@@ -149,12 +149,12 @@ Friend Module DeviceSimulation
                     For k = 0 To UBound(Donnees)
                         Donnees(k) = CByte("&h" + Mid$(SdoValueStr, Len(SdoValueStr) - (2 * k) - 1, 2))
                     Next
-                ElseIf InStr(1, PotentialDataValue, CChar(Chr(34))) Then
+                ElseIf InStr(1, PotentialDataValue, ControlChars.Quote) Then
                     'c'est une string
-                    FirstQuotePos = InStr(1, LineRead, CChar(Chr(34)))
+                    FirstQuotePos = InStr(1, LineRead, ControlChars.Quote)
                     ' The string is taken between the first two double quotes of the line. An
                     ' empty string "" leaves Donnees unchanged.
-                    SecondPos = InStr(FirstQuotePos + 1, LineRead, CChar(Chr(34)))
+                    SecondPos = InStr(FirstQuotePos + 1, LineRead, ControlChars.Quote)
                     SdoDataStr = Mid$(LineRead, FirstQuotePos + 1, SecondPos - (FirstQuotePos + 1))
                     If Len(SdoDataStr) > 0 Then
 

@@ -5,9 +5,7 @@ Module LogFileManagement
     ''' because WriteAllText does not create it.
     ''' </summary>
     Public Sub MessageToLogFile(ByVal Message As String)
-        Dim MessageAEcrire As String
-        MessageAEcrire = EthercatManagement.GetEventDateTime_Str
-        My.Computer.FileSystem.WriteAllText(AllUsersDataPath & "\DriveStudio\DriveServer\Info.log", MessageAEcrire & " " & Message & Chr(13) & Chr(10), True)
+        My.Computer.FileSystem.WriteAllText(AllUsersDataPath & "\DriveStudio\DriveServer\Info.log", EthercatManagement.GetEventDateTime_Str & " " & Message & vbCrLf, True)
     End Sub
 
 End Module
