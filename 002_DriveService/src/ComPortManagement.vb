@@ -564,13 +564,13 @@ Module ComPortManagement
     End Function
 
 
-    Private Sub RetranstmitMsg()
+    Private Sub RetransmitMsg()
         ' on retransmet le message
         ComPort.DiscardInBuffer()
         ComPort.Write(RSSDOClient, 0, 12)
     End Sub
 
-    Private Sub TranstmitErrFrame()
+    Private Sub TransmitErrFrame()
         ' on transmet une trame d'erreur
         ComPort.DiscardInBuffer()
         ' Error frame: start mark, error type, node id and the check byte type Xor node, four
@@ -634,7 +634,7 @@ Module ComPortManagement
                                 If RspErrCpt >= 100 Then
                                     CommError = True
                                 Else
-                                    TranstmitErrFrame()
+                                    TransmitErrFrame()
                                     RSRTXIndex = 0
                                     TK_timeout = DateAndTime.Timer + Var_COM_TIMEOUT
                                 End If
@@ -651,7 +651,7 @@ Module ComPortManagement
                                     If ReqErrCpt >= 100 Then
                                         CommError = True
                                     Else
-                                        RetranstmitMsg()
+                                        RetransmitMsg()
                                         RSRTXIndex = 0
                                         TK_timeout = DateAndTime.Timer + Var_COM_TIMEOUT
                                     End If
@@ -687,7 +687,7 @@ Module ComPortManagement
                     If RspErrCpt >= 100 Then
                         CommError = True
                     Else
-                        TranstmitErrFrame()
+                        TransmitErrFrame()
                         RSRTXIndex = 0
                         TK_timeout = DateAndTime.Timer + Var_COM_TIMEOUT
                     End If
@@ -703,7 +703,7 @@ Module ComPortManagement
                 If RspErrCpt >= 200 Then
                     CommError = True
                 Else
-                    RetranstmitMsg()
+                    RetransmitMsg()
                     RSRTXIndex = 0
                     TK_timeout = DateAndTime.Timer + Var_COM_TIMEOUT
                 End If
