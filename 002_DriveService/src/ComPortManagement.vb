@@ -31,7 +31,7 @@ Module ComPortManagement
     Public Sub InitComConfigInterface()
         Dim NumPort As Byte
         Dim index As Short
-        Dim tmp As Long
+        Dim ItemIndex As Long
 
         ' liste les ports COM disponibles
         AvailableComPortList = ComPortAvailable()
@@ -43,12 +43,12 @@ Module ComPortManagement
             ReDim FenetreComConfig.CboSelectComPort.Tag(UBound(AvailableComPortList) + 1)
             For index = LBound(AvailableComPortList) To UBound(AvailableComPortList)
                 ' ajoute les ports COM dans la ComboBox
-                tmp = FenetreComConfig.CboSelectComPort.Items.Add(UCase(AvailableComPortList(index)))
+                ItemIndex = FenetreComConfig.CboSelectComPort.Items.Add(UCase(AvailableComPortList(index)))
                 ' Port names must read COM followed by a number up to 255, or the conversion to
                 ' Byte throws.
                 NumPort = Replace(UCase(AvailableComPortList(index)), "COM", "")
                 ' pour chaque item on stocke le num du port
-                FenetreComConfig.CboSelectComPort.Tag(tmp) = NumPort
+                FenetreComConfig.CboSelectComPort.Tag(ItemIndex) = NumPort
             Next index
             ' liste les vitesses de COM
             FenetreComConfig.CboSelectComSpeed.Items.Clear()
@@ -216,12 +216,12 @@ Module ComPortManagement
         Dim NotifTimer As Double
         Dim ind As Integer
         Dim Cpt As Integer
-        Dim NbOc As Integer
+        Dim Toggle As Integer
         Dim BitSet As Byte
         Dim AckBit As Byte
         Dim Size As Byte
 
-        Dim AckBit2 As Byte
+        Dim PartialChecksum As Byte
         Dim XBus_NbOcLeft As Double
 
         Dim Client_X_idx As Integer
@@ -322,7 +322,7 @@ Module ComPortManagement
                 ElseIf RSSDOServeur(3) = &H60 Then
                     ' ok,25 octets max
                     ' envoie des données
-                    NbOc = 1
+                    Toggle = 1
                     AckBit = 0
                     ind = 0
                     Client_X_idx = 0
@@ -335,12 +335,12 @@ Module ComPortManagement
                         ' single segment marked as last.
                         If NbOctets <= 7 Then
                             ' envoie d'une trame en one shot
-                            NbOc = 0
+                            Toggle = 0
                             AckBit = 1
                             BitSet = 7 - NbOctets
                         Else
                             ' envoie d'une trame dans une suite de trame
-                            If NbOc = 0 Then NbOc = 1 Else NbOc = 0
+                            If Toggle = 0 Then Toggle = 1 Else Toggle = 0
                             ind = Client_X_idx
                             If NbOctets - Client_X_idx <= 7 Then
                                 ' on envoie la dernière trame de données
@@ -360,7 +360,7 @@ Module ComPortManagement
                         ' Byte 3 packs the last-segment flag in bit 0, the count of unused data
                         ' bytes in bits 1 to 3 and the toggle in bit 4. A last segment with one
                         ' unused byte and toggle 0 gives &H03.
-                        RSSDOClient(3) = AckBit + (BitSet * &H2) + (NbOc * &H10)
+                        RSSDOClient(3) = AckBit + (BitSet * &H2) + (Toggle * &H10)
                         ' Data positions beyond the end of Donnees are sent as zero.
                         If ind <= NbOctets - 1 Then RSSDOClient(4) = Donnees(ind) Else RSSDOClient(4) = 0
                         If ind + 1 <= NbOctets - 1 Then RSSDOClient(5) = Donnees(ind + 1) Else RSSDOClient(5) = 0
@@ -480,7 +480,7 @@ Module ComPortManagement
                     XBus_NbOcLeft = 0
                 End If
 
-                NbOc = 0
+                Toggle = 0
                 RSSDOClient(4) = 0
                 RSSDOClient(5) = 0
                 RSSDOClient(6) = 0
@@ -491,7 +491,7 @@ Module ComPortManagement
                 ' Bytes 4 to 10 stay zero in every segment request, so their XOR with bytes 1 and
                 ' 2 is taken once here. Only byte 3 changes per request, and each checksum below
                 ' is this value Xor byte 3.
-                AckBit2 = RSSDOClient(1) Xor RSSDOClient(2) Xor
+                PartialChecksum = RSSDOClient(1) Xor RSSDOClient(2) Xor
                                   RSSDOClient(4) Xor
                                   RSSDOClient(5) Xor RSSDOClient(6) Xor
                                   RSSDOClient(7) Xor RSSDOClient(8) Xor
@@ -502,10 +502,10 @@ Module ComPortManagement
                 Do
                     Application.DoEvents()
                     ' Segment request &H60 with the expected toggle in bit 4.
-                    RSSDOClient(3) = &H60 + (NbOc * &H10)
+                    RSSDOClient(3) = &H60 + (Toggle * &H10)
                     ' ############################################################
                     ' calcule du bytes checksum
-                    RSSDOClient(11) = AckBit2 Xor RSSDOClient(3)
+                    RSSDOClient(11) = PartialChecksum Xor RSSDOClient(3)
 
                     ComPort.Write(RSSDOClient, 0, 12)
                     ' ############################################################
@@ -517,8 +517,8 @@ Module ComPortManagement
                     If RSSDOServeur(3) = &H80 Then
                         AbortCode = RSSDOServeur(7) * 1.0 + RSSDOServeur(8) * 256.0 + RSSDOServeur(9) * 65536.0 + RSSDOServeur(10) * 16777216.0
                         Exit Function
-                    ElseIf (RSSDOServeur(3) And &H10) = &H10 And NbOc = 1 Or (RSSDOServeur(3) And &H10) = 0 And NbOc = 0 Then
-                        ' A segment is used only if its toggle bit matches NbOc. Size is the count
+                    ElseIf (RSSDOServeur(3) And &H10) = &H10 And Toggle = 1 Or (RSSDOServeur(3) And &H10) = 0 And Toggle = 0 Then
+                        ' A segment is used only if its toggle bit is the expected one. Size is the count
                         ' of unused bytes in bits 1 to 3, so a reply of &H05 is the last segment
                         ' with 5 data bytes.
                         Size = (RSSDOServeur(3) \ &H2) And &H7
@@ -533,7 +533,7 @@ Module ComPortManagement
                     End If
 
                     ' récepetiobipn de la trame suivante
-                    If NbOc = 0 Then NbOc = 1 Else NbOc = 0
+                    If Toggle = 0 Then Toggle = 1 Else Toggle = 0
 
                     ' récupère le Ack bit
                     AckBit = RSSDOServeur(3) And &H1

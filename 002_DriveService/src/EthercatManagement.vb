@@ -47,8 +47,8 @@ Module EthercatManagement
             End If
 
             FenetreComConfig.CboSelectEthercatInterface.Items.Clear()
-            Dim x(Interfaces_Name_List.Count + 1) As Object
-            FenetreComConfig.CboSelectEthercatInterface.Tag = x
+            Dim InterfaceNumbers(Interfaces_Name_List.Count + 1) As Object
+            FenetreComConfig.CboSelectEthercatInterface.Tag = InterfaceNumbers
             ' i is a Byte, so more than 256 entries would overflow and the outer Catch would end
             ' the fill silently.
             Dim i As Byte = 0
