@@ -19,18 +19,18 @@ internal partial class EthercatBus
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe void* memset
     (
-        void* p0,
-        [MarshalAs(UnmanagedType.I4)] int p1,
-        [MarshalAs(UnmanagedType.U4)] uint p2
+        void* dest,
+        [MarshalAs(UnmanagedType.I4)] int c,
+        [MarshalAs(UnmanagedType.U4)] uint count
     );
 
     [DllImport("msvcrt.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe void* memcpy
     (
-        void* p0,
-        void* p1,
-        [MarshalAs(UnmanagedType.U4)] uint p2
+        void* dest,
+        void* src,
+        [MarshalAs(UnmanagedType.U4)] uint count
     );
 
     [DllImport("msvcrt.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
@@ -46,7 +46,7 @@ internal partial class EthercatBus
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe void pcap_close
     (
-        pcap* p0
+        pcap* p
     );
 
     [DllImport("wpcap.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
@@ -81,7 +81,7 @@ internal partial class EthercatBus
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe int pcap_sendpacket
     (
-        pcap* p0,
+        pcap* p,
         byte* buf,
         [MarshalAs(UnmanagedType.I4)] int size
     );
@@ -108,8 +108,8 @@ internal partial class EthercatBus
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe int pcap_next_ex
     (
-        pcap* p0,
-        pcap_pkthdr** p1,
+        pcap* p,
+        pcap_pkthdr** pkt_header,
         byte** pkt_data
     );
 
@@ -129,7 +129,7 @@ internal partial class EthercatBus
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe void pcap_freealldevs
     (
-        pcap_if* p0
+        pcap_if* alldevs
     );
 
     [DllImport("msvcrt.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
@@ -160,8 +160,8 @@ internal partial class EthercatBus
     [MethodImpl(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurity]
     public static extern unsafe int _localtime64_s
     (
-        tm* p0,
-        long* p1
+        tm* tmDest,
+        long* sourceTime
     );
 
     [DllImport("msvcrt.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
