@@ -7,7 +7,7 @@ Friend Module DeviceSimulation
     ''' </summary>
     Public Sub ReadSimul(ByVal IndexDeviceSimule As Short, ByVal Index As String, ByVal SousIndex As String, ByRef Donnees() As Byte)
         Dim FilePath As String
-        Dim Result As Boolean = False
+        Dim UseComment As Boolean = False
 
         ' Pads a one-character sub-index to two, so "5" becomes "05".
         If Len(SousIndex) = 1 Then
@@ -17,8 +17,8 @@ Friend Module DeviceSimulation
         'Recherche d'abord le fichier de ses paramètres personnalisés
         FilePath = SimulDeviceList(IndexDeviceSimule).FilesPath & "\USER_PAR.TXT"
         If My.Computer.FileSystem.FileExists(FilePath) Then
-            Result = False
-            If FindObjectInFile(FilePath, Index, SousIndex, Donnees, Result) Then
+            UseComment = False
+            If FindObjectInFile(FilePath, Index, SousIndex, Donnees, UseComment) Then
                 Exit Sub
             End If
         End If
@@ -26,8 +26,8 @@ Friend Module DeviceSimulation
         'Recherche ensuite le fichier template.txt pour les paramètre globaux
         FilePath = SimulDeviceList(IndexDeviceSimule).FilesPath & "\TEMPLATE.TXT"
         If My.Computer.FileSystem.FileExists(FilePath) Then
-            Result = False
-            If FindObjectInFile(FilePath, Index, SousIndex, Donnees, Result) Then
+            UseComment = False
+            If FindObjectInFile(FilePath, Index, SousIndex, Donnees, UseComment) Then
                 Exit Sub
             End If
         End If
@@ -37,8 +37,8 @@ Friend Module DeviceSimulation
         If My.Computer.FileSystem.FileExists(FilePath) Then
             ' Only DRIVEPAR.TXT is read with UseComment True, so there the text after ";" is
             ' parsed instead of the text before it.
-            Result = True
-            If FindObjectInFile(FilePath, Index, SousIndex, Donnees, Result) Then
+            UseComment = True
+            If FindObjectInFile(FilePath, Index, SousIndex, Donnees, UseComment) Then
                 Exit Sub
             End If
         End If
